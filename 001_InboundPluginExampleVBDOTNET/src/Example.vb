@@ -1,10 +1,10 @@
 Imports SMSReceiverLib
 
 ''' <summary>
-''' These GUIDs must equal the constants below; changing either breaks COM clients registered
+''' The COM identity comes from the constants below; changing them breaks COM clients registered
 ''' against the old identity.
 ''' </summary>
-<ComClass("CF4C4D03-58BE-4D23-A01E-251373374644", "9947D455-F768-4332-B470-D15DE87BEC02", "8CEC000B-1684-4831-8F0B-794BC3C81C4E")>  Public Class Example
+<ComClass(Example.ClassId, Example.InterfaceId, Example.EventsId)>  Public Class Example
 Implements ISMSReceiver
 
     Public Const ClassId As String = "CF4C4D03-58BE-4D23-A01E-251373374644"

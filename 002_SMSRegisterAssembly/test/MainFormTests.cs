@@ -91,8 +91,12 @@ public class MainFormTests
 		{
 			Click(form, "btnBrowse", dialog =>
 			{
-				dialog.Controls.OfType<ComboBox>().First(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = Plugin.Location;
-				dialog.Controls.OfType<Button>().Single(b => b.Text == "Open").PerformClick();
+				// Opens the plug-in's folder first: the folder that the dialog remembers may be gone.
+				foreach (string path in new[] { Path.GetDirectoryName(Plugin.Location), Plugin.Location })
+				{
+					dialog.Controls.OfType<ComboBox>().First(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = path;
+					dialog.Controls.OfType<Button>().Single(b => b.Text == "Open").PerformClick();
+				}
 				return null;
 			});
 			Assert.Equal(Plugin.Location, form.Controls.Find("textFileName", true)[0].Text);
